@@ -453,7 +453,7 @@ Module Module1
             ' port:25" becomes "pass:**** port:25".
             log_smtp_str = Regex.Replace(smtp_str, "(?i)pass:\S*", "pass:****")
 
-            err_str = "err:" & "*:" & de2.InnerException.InnerException.Message & vbCrLf & "*:" & de2.InnerException.Message _
+            err_str = "err:" & "*:" & de2.InnerException?.InnerException?.Message & vbCrLf & "*:" & de2.InnerException?.Message _
                 & vbCrLf & "*:" & de2.Message _
                 & vbCrLf & "*SMTP_str:" & log_smtp_str _
                 & vbCrLf & "*:" & de2.ToString()
