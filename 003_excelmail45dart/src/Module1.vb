@@ -141,7 +141,7 @@ Module Module1
                     Case "stc"   '文字コード
                         body_CODE_str = one_line_str.Substring(5)
                     Case "sig"   '電子署名
-                        If one_line_str.Substring(5).ToUpper() = "TRUE" Then
+                        If one_line_str.Substring(4).ToUpper() = "TRUE" Then
                             flg_mdn_crtl = True
                         End If
                     Case "dat"

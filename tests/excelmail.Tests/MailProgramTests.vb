@@ -15,6 +15,8 @@ Public MustInherit Class MailProgramTests
     ''' <summary>Tokens after the port on the smtp: line for a send, e.g. a login.</summary>
     Protected Overridable ReadOnly Property SendLogin As String = ""
     Protected Overridable ReadOnly Property FromLine As String = "sender@example.com"
+    ''' <summary>How the error file shows a password, where it shows one at all.</summary>
+    Protected Overridable ReadOnly Property MaskedPassword As String = Nothing
 
     Protected Function Order(port As Integer, folder As String, ParamArray extra As String()) As String()
         File.WriteAllText(Path.Combine(folder, "att.txt"), "attached")
@@ -97,5 +99,6 @@ Public MustInherit Class MailProgramTests
         Dim text As String = ErrorFile(result.Folder, "TEST_REFUSED")
         Assert.StartsWith(RefusedTitle, text)
         Assert.DoesNotContain("secret99", text)
+        If MaskedPassword IsNot Nothing Then Assert.Contains(MaskedPassword, text)
     End Sub
 End Class
