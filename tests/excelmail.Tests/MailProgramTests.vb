@@ -92,6 +92,14 @@ Public MustInherit Class MailProgramTests
     End Sub
 
     <Fact>
+    Public Sub Missing_attachment_reports_an_error()
+        Dim result = Send("TEST_ATTACH", Function(port, lines) lines.Select(Function(l) If(l.StartsWith("attach:"), l & ",missing.txt", l)).ToArray())
+        Assert.Empty(result.Mails)
+        Assert.Equal("9", Status(StatusKey, "TEST_ATTACH"))
+        Assert.StartsWith("添付ファイルセットエラー", ErrorFile(result.Folder, "TEST_ATTACH"))
+    End Sub
+
+    <Fact>
     Public Sub Refused_connection_reports_an_error_with_the_password_hidden()
         Dim closed As Integer = ClosedPort()
         Dim result = Send("TEST_REFUSED", Function(port, lines) lines.Select(Function(l) If(l.StartsWith("smtp:"), "smtp:127.0.0.1 port:" & closed & " user:someone pass:secret99", l)).ToArray())
