@@ -10,7 +10,7 @@ Public Class Excelmail20Tests
 
     <Fact>
     Public Sub Utf16_order_file_with_code_page_sends_title_and_body_in_it()
-        Dim result = Send("TEST_UTF16", Function(port, lines) {"stc:utf8$65001"}.Concat(lines).ToArray(), "1", Encoding.Unicode)
+        Dim result = Send("TEST_UTF16", Function(lines) {"stc:utf8$65001"}.Concat(lines).ToArray(), "1", Encoding.Unicode)
         Assert.Equal("0", Status(StatusKey, "TEST_UTF16"))
         Dim mail = Assert.Single(result.Mails)
         Assert.Contains("subject: =?utf-8?", Encoding.ASCII.GetString(mail.Data).ToLower())
@@ -22,9 +22,6 @@ Public Class Excelmail20Tests
 
     <Fact>
     Public Sub Code_page_without_dollar_reports_an_error()
-        Dim result = Send("TEST_STC", Function(port, lines) {"stc:utf8"}.Concat(lines).ToArray())
-        Assert.Empty(result.Mails)
-        Assert.Equal("9", Status(StatusKey, "TEST_STC"))
-        Assert.StartsWith("文字コード指定エラー", ErrorFile(result.Folder, "TEST_STC"))
+        AssertReported("文字コード指定エラー", "TEST_STC", Function(lines) {"stc:utf8"}.Concat(lines).ToArray())
     End Sub
 End Class

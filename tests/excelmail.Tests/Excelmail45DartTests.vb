@@ -20,8 +20,8 @@ Public Class Excelmail45DartTests
         Assert.Equal(("送信者", "sender@example.com"), (sender.Name, sender.Address))
     End Sub
 
-    Private Shared Function FromIs(address As String) As Func(Of Integer, String(), String())
-        Return Function(port, lines) lines.Select(Function(l) If(l.StartsWith("from:"), "from:" & address, l)).ToArray()
+    Private Shared Function FromIs(address As String) As Func(Of String(), String())
+        Return Function(lines) lines.Select(Function(l) If(l.StartsWith("from:"), "from:" & address, l)).ToArray()
     End Function
 
     Private Shared Sub Exec(file As String, args As String)
@@ -43,7 +43,7 @@ Public Class Excelmail45DartTests
             store.Open(OpenFlags.ReadWrite)
             store.Add(certificate)
             Try
-                Dim result = Send("TEST_SIGNED", Function(port, lines) {"sig:true"}.Concat(FromIs("signer@example.com")(port, lines)).ToArray())
+                Dim result = Send("TEST_SIGNED", Function(lines) {"sig:true"}.Concat(FromIs("signer@example.com")(lines)).ToArray())
                 Assert.Equal("0", Status(StatusKey, "TEST_SIGNED"))
                 Dim signed = Assert.IsType(Of MultipartSigned)(Parse(Assert.Single(result.Mails)).Body)
                 Assert.Equal("application/pkcs7-signature", signed(1).ContentType.MimeType)
@@ -61,17 +61,11 @@ Public Class Excelmail45DartTests
 
     <Fact>
     Public Sub Signing_without_a_certificate_for_the_sender_reports_an_error()
-        Dim result = Send("TEST_NOCERT", Function(port, lines) {"sig:true"}.Concat(FromIs("nocert@example.com")(port, lines)).ToArray())
-        Assert.Empty(result.Mails)
-        Assert.Equal("9", Status(StatusKey, "TEST_NOCERT"))
-        Assert.StartsWith("電子署名エラー", ErrorFile(result.Folder, "TEST_NOCERT"))
+        AssertReported("電子署名エラー", "TEST_NOCERT", Function(lines) {"sig:true"}.Concat(FromIs("nocert@example.com")(lines)).ToArray())
     End Sub
 
     <Fact>
     Public Sub Sender_that_is_no_address_reports_an_error()
-        Dim result = Send("TEST_FROM", FromIs("a<>b"))
-        Assert.Empty(result.Mails)
-        Assert.Equal("9", Status(StatusKey, "TEST_FROM"))
-        Assert.StartsWith("FROMセットエラー", ErrorFile(result.Folder, "TEST_FROM"))
+        AssertReported("FROMセットエラー", "TEST_FROM", FromIs("a<>b"))
     End Sub
 End Class

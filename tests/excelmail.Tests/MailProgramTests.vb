@@ -18,27 +18,19 @@ Public MustInherit Class MailProgramTests
     ''' <summary>How the error file shows a password, where it shows one at all.</summary>
     Protected Overridable ReadOnly Property MaskedPassword As String = Nothing
 
-    Protected Function Order(port As Integer, folder As String, ParamArray extra As String()) As String()
+    Private Function Order(port As Integer, folder As String) As String()
         File.WriteAllText(Path.Combine(folder, "att.txt"), "attached")
-        Dim settings As New List(Of String) From {
-            "smtp:127.0.0.1 port:" & port & SendLogin,
-            "from:" & FromLine,
-            "to:to1@example.com,to2@example.com",
-            "cc:cc@example.com",
-            "bcc:bcc@example.com",
-            "attach:" & Path.Combine(folder, "att.txt")}
-        settings.AddRange(extra)
-        settings.AddRange({"dat", "head:X-Order$$$42", "title:テスト件名", "body:", "本文です。", "二行目"})
-        Return settings.ToArray()
+        Return {"smtp:127.0.0.1 port:" & port & SendLogin, "from:" & FromLine, "to:to1@example.com,to2@example.com",
+                "cc:cc@example.com", "bcc:bcc@example.com", "attach:" & Path.Combine(folder, "att.txt"),
+                "dat", "head:X-Order$$$42", "title:テスト件名", "body:", "本文です。", "二行目"}
     End Function
 
     ''' <summary>Runs the program on the order lines and gives the mails that arrived.</summary>
-    Protected Function Send(name As String, lines As Func(Of Integer, String(), String()), Optional flag As String = "0", Optional encoding As Encoding = Nothing) As (Folder As String, Mails As List(Of TestSmtpServer.Mail))
+    Protected Function Send(name As String, lines As Func(Of String(), String()), Optional flag As String = "0", Optional encoding As Encoding = Nothing) As (Folder As String, Mails As List(Of TestSmtpServer.Mail))
         Dim folder As String = NewFolder()
         ClearStatus(StatusKey, name)
         Using server As New TestSmtpServer()
-            Dim port As Integer = server.Port
-            Run(Exe, name, folder, WriteOrder(folder, lines(port, Order(port, folder)), encoding), flag)
+            Run(Exe, name, folder, WriteOrder(folder, lines(Order(server.Port, folder)), encoding), flag)
             Return (folder, server.Mails)
         End Using
     End Function
@@ -60,7 +52,7 @@ Public MustInherit Class MailProgramTests
 
     <Fact>
     Public Sub Send_delivers_addresses_header_japanese_text_and_attachment()
-        Dim result = Send("TEST_SEND", Function(port, lines) lines)
+        Dim result = Send("TEST_SEND", Function(lines) lines)
         Assert.Equal("0", Status(StatusKey, "TEST_SEND"))
         Dim mail As TestSmtpServer.Mail = Assert.Single(result.Mails)
         Assert.Equal({"bcc@example.com", "cc@example.com", "to1@example.com", "to2@example.com"}, mail.Recipients.OrderBy(Function(a) a))
@@ -79,30 +71,32 @@ Public MustInherit Class MailProgramTests
         CheckSent(mail, message)
     End Sub
 
+    ''' <summary>Runs an order that must fail: no mail, status 9, and the error file's title.</summary>
+    Protected Sub AssertReported(title As String, name As String, lines As Func(Of String(), String()))
+        Dim result = Send(name, lines)
+        Assert.Empty(result.Mails)
+        Assert.Equal("9", Status(StatusKey, name))
+        Assert.StartsWith(title, ErrorFile(result.Folder, name))
+    End Sub
+
     ''' <summary>What a program's own send adds to the common checks.</summary>
     Protected Overridable Sub CheckSent(mail As TestSmtpServer.Mail, message As MimeMessage)
     End Sub
 
     <Fact>
     Public Sub Order_without_to_reports_an_error()
-        Dim result = Send("TEST_NOTO", Function(port, lines) lines.Where(Function(l) Not l.StartsWith("to:")).ToArray())
-        Assert.Empty(result.Mails)
-        Assert.Equal("9", Status(StatusKey, "TEST_NOTO"))
-        Assert.StartsWith("to 指定なしエラー", ErrorFile(result.Folder, "TEST_NOTO"))
+        AssertReported("to 指定なしエラー", "TEST_NOTO", Function(lines) lines.Where(Function(l) Not l.StartsWith("to:")).ToArray())
     End Sub
 
     <Fact>
     Public Sub Missing_attachment_reports_an_error()
-        Dim result = Send("TEST_ATTACH", Function(port, lines) lines.Select(Function(l) If(l.StartsWith("attach:"), l & ",missing.txt", l)).ToArray())
-        Assert.Empty(result.Mails)
-        Assert.Equal("9", Status(StatusKey, "TEST_ATTACH"))
-        Assert.StartsWith("添付ファイルセットエラー", ErrorFile(result.Folder, "TEST_ATTACH"))
+        AssertReported("添付ファイルセットエラー", "TEST_ATTACH", Function(lines) lines.Select(Function(l) If(l.StartsWith("attach:"), l & ",missing.txt", l)).ToArray())
     End Sub
 
     <Fact>
     Public Sub Refused_connection_reports_an_error_with_the_password_hidden()
         Dim closed As Integer = ClosedPort()
-        Dim result = Send("TEST_REFUSED", Function(port, lines) lines.Select(Function(l) If(l.StartsWith("smtp:"), "smtp:127.0.0.1 port:" & closed & " user:someone pass:secret99", l)).ToArray())
+        Dim result = Send("TEST_REFUSED", Function(lines) lines.Select(Function(l) If(l.StartsWith("smtp:"), "smtp:127.0.0.1 port:" & closed & " user:someone pass:secret99", l)).ToArray())
         Assert.Equal("9", Status(StatusKey, "TEST_REFUSED"))
         Dim text As String = ErrorFile(result.Folder, "TEST_REFUSED")
         Assert.StartsWith(RefusedTitle, text)
