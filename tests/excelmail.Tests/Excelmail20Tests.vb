@@ -5,8 +5,6 @@ Imports Xunit
 Public Class Excelmail20Tests
     Inherits MailProgramTests
     Protected Overrides ReadOnly Property Exe As String = ExePath("002_excelmail20", "excelmail20.exe")
-    Protected Overrides ReadOnly Property StatusKey As String = "Software\VB and VBA Program Settings\DHT\DHT09\STATUS"
-    Protected Overrides ReadOnly Property RefusedTitle As String = "メイン送信エラー"
 
     <Fact>
     Public Sub Utf16_order_file_with_code_page_sends_title_and_body_in_it()

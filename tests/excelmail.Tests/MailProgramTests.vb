@@ -10,8 +10,8 @@ Imports Xunit
 ''' </summary>
 Public MustInherit Class MailProgramTests
     Protected MustOverride ReadOnly Property Exe As String
-    Protected MustOverride ReadOnly Property StatusKey As String
-    Protected MustOverride ReadOnly Property RefusedTitle As String
+    Protected Overridable ReadOnly Property StatusKey As String = "Software\VB and VBA Program Settings\DHT\DHT09\STATUS"
+    Protected Overridable ReadOnly Property RefusedTitle As String = "メイン送信エラー"
     ''' <summary>Tokens after the port on the smtp: line for a send, e.g. a login.</summary>
     Protected Overridable ReadOnly Property SendLogin As String = ""
     Protected Overridable ReadOnly Property FromLine As String = "sender@example.com"
@@ -71,13 +71,15 @@ Public MustInherit Class MailProgramTests
         CheckSent(mail, message)
     End Sub
 
-    ''' <summary>Runs an order that must fail: no mail, status 9, and the error file's title.</summary>
-    Protected Sub AssertReported(title As String, name As String, lines As Func(Of String(), String()))
+    ''' <summary>Runs an order that must fail: no mail, status 9, and the error file's title. Gives the file's text.</summary>
+    Protected Function AssertReported(title As String, name As String, lines As Func(Of String(), String())) As String
         Dim result = Send(name, lines)
         Assert.Empty(result.Mails)
         Assert.Equal("9", Status(StatusKey, name))
-        Assert.StartsWith(title, ErrorFile(result.Folder, name))
-    End Sub
+        Dim text As String = ErrorFile(result.Folder, name)
+        Assert.StartsWith(title, text)
+        Return text
+    End Function
 
     ''' <summary>What a program's own send adds to the common checks.</summary>
     Protected Overridable Sub CheckSent(mail As TestSmtpServer.Mail, message As MimeMessage)
@@ -96,10 +98,7 @@ Public MustInherit Class MailProgramTests
     <Fact>
     Public Sub Refused_connection_reports_an_error_with_the_password_hidden()
         Dim closed As Integer = ClosedPort()
-        Dim result = Send("TEST_REFUSED", Function(lines) lines.Select(Function(l) If(l.StartsWith("smtp:"), "smtp:127.0.0.1 port:" & closed & " user:someone pass:secret99", l)).ToArray())
-        Assert.Equal("9", Status(StatusKey, "TEST_REFUSED"))
-        Dim text As String = ErrorFile(result.Folder, "TEST_REFUSED")
-        Assert.StartsWith(RefusedTitle, text)
+        Dim text As String = AssertReported(RefusedTitle, "TEST_REFUSED", Function(lines) lines.Select(Function(l) If(l.StartsWith("smtp:"), "smtp:127.0.0.1 port:" & closed & " user:someone pass:secret99", l)).ToArray())
         Assert.DoesNotContain("secret99", text)
         If MaskedPassword IsNot Nothing Then Assert.Contains(MaskedPassword, text)
     End Sub
