@@ -220,7 +220,7 @@ Module Module1
 
             line_str = objStreamReader.ReadLine()
 
-            str_head_start = line_str.Substring(0, 4)
+            str_head_start = Mid(line_str, 1, 4)
 
             Select Case str_head_start
                 Case "head:".Substring(0, 4)
@@ -244,7 +244,7 @@ Module Module1
 
         Next
 
-        If line_str.StartsWith("title:") Then
+        If line_str IsNot Nothing AndAlso line_str.StartsWith("title:") Then
             title_str = line_str.Substring(6)
         Else
             err_set("タイトル 指定エラー", line_str)
@@ -254,7 +254,7 @@ Module Module1
         ' The "body:" line must come directly after the title. Text on that line is not used, and
         ' every later line up to the end of the file joins the body with CRLF.
         line_str = objStreamReader.ReadLine()
-        If line_str.StartsWith("body:") Then
+        If line_str IsNot Nothing AndAlso line_str.StartsWith("body:") Then
         Else
             err_set("メール内容 指定エラー", line_str)
             Exit Sub

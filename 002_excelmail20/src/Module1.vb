@@ -195,7 +195,7 @@ Module Module1
             row_line = libr.ReadLine()
             ' Only the first four characters are compared, so "head" lines are collected and the
             ' first line of any other kind ends the loop; it must then be the title line.
-            wk_head = row_line.Substring(0, 4)
+            wk_head = Mid(row_line, 1, 4)
             Select Case wk_head
                 Case "head:".Substring(0, 4)
                     Dim str_head_key As String
@@ -213,7 +213,7 @@ Module Module1
         Next
         ' After the header loop, row_line is the first non-head line, which must start with
         ' "title:".
-        If row_line.StartsWith("title:") = True Then
+        If row_line IsNot Nothing AndAlso row_line.StartsWith("title:") = True Then
             title_str = row_line.Substring(6)
         Else
             Call err_set("タイトル 指定エラー", row_line)
@@ -222,7 +222,7 @@ Module Module1
         row_line = libr.ReadLine()
         ' The line right after the title must start with "body:", and its own text is not part of
         ' the body.
-        If row_line.StartsWith("body:") = True Then
+        If row_line IsNot Nothing AndAlso row_line.StartsWith("body:") = True Then
         Else
             Call err_set("メール内容 指定エラー", row_line)
             Exit Sub

@@ -210,7 +210,7 @@ Module Module1
             all_line_str = file_reader.ReadLine()
             ' Only the first four characters are compared ("head" or "titl"). Any line that is not
             ' a head: line ends the loop, and the title check below decides whether it was valid.
-            Select Case all_line_str.Substring(0, 4)
+            Select Case Mid(all_line_str, 1, 4)
                 Case "head:".Substring(0, 4)
                     part_h = ""
                     part_k = ""
@@ -229,7 +229,7 @@ Module Module1
             End If
         Loop
 
-        If all_line_str.StartsWith("title:") Then
+        If all_line_str IsNot Nothing AndAlso all_line_str.StartsWith("title:") Then
             title_str = all_line_str.Substring(6)
         Else
             err_set("タイトル 指定エラー", all_line_str)
@@ -239,7 +239,7 @@ Module Module1
         all_line_str = file_reader.ReadLine()
 
         ' The body: marker must be on the line directly after the title.
-        If Not all_line_str.StartsWith("body:") Then
+        If all_line_str Is Nothing OrElse Not all_line_str.StartsWith("body:") Then
             err_set("メール内容 指定エラー", all_line_str)
             Exit Sub
         End If

@@ -91,6 +91,12 @@ Public MustInherit Class MailProgramTests
     End Sub
 
     <Fact>
+    Public Sub Order_ending_after_dat_or_title_reports_an_error()
+        AssertReported("タイトル 指定エラー", "TEST_ENDDAT", Function(lines) lines.TakeWhile(Function(l) Not l.StartsWith("head:")).ToArray())
+        AssertReported("メール内容 指定エラー", "TEST_ENDTITLE", Function(lines) lines.TakeWhile(Function(l) Not l.StartsWith("body:")).ToArray())
+    End Sub
+
+    <Fact>
     Public Sub Missing_attachment_reports_an_error()
         AssertReported("添付ファイルセットエラー", "TEST_ATTACH", Function(lines) lines.Select(Function(l) If(l.StartsWith("attach:"), l & ",missing.txt", l)).ToArray())
     End Sub
