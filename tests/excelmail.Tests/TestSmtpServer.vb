@@ -5,7 +5,7 @@ Imports System.Text
 Imports System.Threading
 
 ''' <summary>
-''' A small SMTP server on 127.0.0.1 for the tests: it offers AUTH LOGIN and PLAIN, keeps each
+''' A small SMTP server on 127.0.0.1 for the tests: it offers AUTH LOGIN, keeps each
 ''' mail's envelope, login and raw data, and takes one connection at a time.
 ''' </summary>
 Public Class TestSmtpServer
@@ -58,20 +58,14 @@ Public Class TestSmtpServer
             Select Case words(0).ToUpperInvariant()
                 Case "EHLO"
                     writer.WriteLine("250-localhost")
-                    writer.WriteLine("250 AUTH LOGIN PLAIN")
+                    writer.WriteLine("250 AUTH LOGIN")
                 Case "HELO", "NOOP"
                     writer.WriteLine("250 OK")
                 Case "AUTH"
-                    If words(1).ToUpperInvariant() = "PLAIN" Then
-                        If words.Length < 3 Then writer.WriteLine("334 ")
-                        Dim parts As String() = Decode(If(words.Length > 2, words(2), reader.ReadLine())).Split(ChrW(0))
-                        current.Login = "PLAIN " & parts(1) & " " & parts(2)
-                    Else
-                        If words.Length < 3 Then writer.WriteLine("334 VXNlcm5hbWU6")
-                        Dim user As String = Decode(If(words.Length > 2, words(2), reader.ReadLine()))
-                        writer.WriteLine("334 UGFzc3dvcmQ6")
-                        current.Login = "LOGIN " & user & " " & Decode(reader.ReadLine())
-                    End If
+                    If words.Length < 3 Then writer.WriteLine("334 VXNlcm5hbWU6")
+                    Dim user As String = Decode(If(words.Length > 2, words(2), reader.ReadLine()))
+                    writer.WriteLine("334 UGFzc3dvcmQ6")
+                    current.Login = "LOGIN " & user & " " & Decode(reader.ReadLine())
                     writer.WriteLine("235 Authenticated")
                 Case "MAIL", "RSET"
                     current = New Mail() With {.Login = current.Login}
