@@ -117,9 +117,9 @@ Module Module1
         ' The definition file is read as Shift-JIS.
         objStreamReader = New StreamReader(mail_folder & "\" & mail_file, System.Text.Encoding.GetEncoding("Shift-jis"))
 
-        Dim kazu_str() As String
+        Dim attach_array() As String
 
-        ReDim kazu_str(1000)
+        ReDim attach_array(1000)
 
         Dim line_str As String
         Dim str_kind As String
@@ -211,12 +211,12 @@ Module Module1
         '2015.11.01
         max_i = 0
 
-        Dim dei_i As Integer
+        Dim head_i As Integer
 
         ' Header lines follow the "dat" line. The loop compares only the first four characters
         ' ("head" or "titl"). Any other line ends the loop and stays in line_str, so the title
         ' check below reports it.
-        For dei_i = 1 To 100
+        For head_i = 1 To 100
 
             line_str = objStreamReader.ReadLine()
 
@@ -282,8 +282,8 @@ Module Module1
         objMailMsg = New System.Web.Mail.MailMessage
 
         '2015.10.19
-        Dim smto_kubiri_cnt As Long
-        Dim smto_kubiri_str As String
+        Dim smtp_kubiri_cnt As Long
+        Dim smtp_kubiri_str As String
         Dim smtp_serv As String
 
         '2015.11.05
@@ -297,25 +297,25 @@ Module Module1
             If smtp_str.Split(" ").Length > 1 Then
 
                 '2015.10.21
-                For smto_kubiri_cnt = 1 To smtp_str.Split(" ").Length - 1
+                For smtp_kubiri_cnt = 1 To smtp_str.Split(" ").Length - 1
 
-                    smto_kubiri_str = smtp_str.Split(" ").GetValue(smto_kubiri_cnt)
+                    smtp_kubiri_str = smtp_str.Split(" ").GetValue(smtp_kubiri_cnt)
 
-                    If smto_kubiri_str.Split(":").Length = 2 Then
-                        Select Case smto_kubiri_str.ToUpper().Split(":").GetValue(0)
+                    If smtp_kubiri_str.Split(":").Length = 2 Then
+                        Select Case smtp_kubiri_str.ToUpper().Split(":").GetValue(0)
                             Case "PORT"
                                 objMailMsg.Fields("http://schemas.microsoft.com/cdo/configuration/smtpserverport") = _
-                                    smto_kubiri_str.Split(":").GetValue(1)
+                                    smtp_kubiri_str.Split(":").GetValue(1)
                             Case "USER"
                                 objMailMsg.Fields("http://schemas.microsoft.com/cdo/configuration/smtpauthenticate") = 1
                                 objMailMsg.Fields("http://schemas.microsoft.com/cdo/configuration/sendusername") = _
-                                    smto_kubiri_str.Split(":").GetValue(1)
+                                    smtp_kubiri_str.Split(":").GetValue(1)
                             Case "PASS"
                                 objMailMsg.Fields("http://schemas.microsoft.com/cdo/configuration/sendpassword") = _
-                                    smto_kubiri_str.Split(":").GetValue(1)
+                                    smtp_kubiri_str.Split(":").GetValue(1)
                             Case "SSL"
                                 Dim ssl_str As String
-                                ssl_str = smto_kubiri_str.Split(":").GetValue(1)
+                                ssl_str = smtp_kubiri_str.Split(":").GetValue(1)
                                 ' SSL is turned on only when the value is "ssl" in any case; any
                                 ' other value leaves it off.
                                 If ssl_str.ToUpper() = "SSL" Then
@@ -394,17 +394,17 @@ Module Module1
                 max_i = 0
 
                 '2015.09.02
-                s99_1_line_change_csv_to_out_array(attach_str, kazu_str, max_i)
+                s99_1_line_change_csv_to_out_array(attach_str, attach_array, max_i)
 
                 ' The first attachment that fails stops the mail, and nothing is sent.
                 For j = 1 To max_i
                     Try
                         '2015.11.01
-                        objMSG.Attachments.Add(New MailAttachment(kazu_str(j - 1)))
+                        objMSG.Attachments.Add(New MailAttachment(attach_array(j - 1)))
 
                     Catch de12 As Exception
                         Dim err_str As String
-                        err_str = "err:" & kazu_str(j - 1) & vbCrLf & de12.ToString()
+                        err_str = "err:" & attach_array(j - 1) & vbCrLf & de12.ToString()
 
                         '2015.11.19
                         err_set("添付ファイルセットエラー", err_str)
@@ -567,7 +567,7 @@ Module Module1
     End Sub
 
     Sub str_head_bunkatsu(ByVal csv_1_line As String, ByRef str_head_key As String, ByRef str_head_value As String)
-        Dim doop_dei_i As Integer
+        Dim delimiter_pos As Integer
 
         str_head_key = ""
         str_head_value = ""
@@ -585,16 +585,16 @@ Module Module1
         '2015.10.20
         delimiter_kugiri = "$$$"
 
-        doop_dei_i = stack_str.IndexOf(delimiter_kugiri)
+        delimiter_pos = stack_str.IndexOf(delimiter_kugiri)
 
         ' Index 0 means an empty key and -1 means no delimiter; both leave key and value empty.
         ' Example: "head:X-A$$$1" gives key "X-A" and value "1".
-        If doop_dei_i <= 0 Then
+        If delimiter_pos <= 0 Then
             Exit Sub
         End If
 
-        str_head_key = stack_str.Substring(0, doop_dei_i)
-        str_head_value = stack_str.Substring(doop_dei_i + "$$$".Length)
+        str_head_key = stack_str.Substring(0, delimiter_pos)
+        str_head_value = stack_str.Substring(delimiter_pos + "$$$".Length)
     End Sub
 
     Sub s99_registry_read(ByRef read_string As String)
