@@ -284,12 +284,9 @@ Module Module1
         '2015.10.19
         Dim smtp_kubiri_cnt As Long
         Dim smtp_kubiri_str As String
-        Dim smtp_serv As String
 
         '2015.11.05
         Try
-            smtp_serv = smtp_str
-
             ' The SMTP setting is the server name, then optional space-separated key:value tokens,
             ' e.g. "host port:587 user:u pass:p ssl:ssl". A token is used only when it holds
             ' exactly one colon. Keys are matched case-insensitively and values are kept as
@@ -327,7 +324,7 @@ Module Module1
 
                 '2015.10.19
                 System.Web.Mail.SmtpMail.SmtpServer = _
-                smtp_serv.Split(" ").GetValue(0)
+                smtp_str.Split(" ").GetValue(0)
 
             Else
                 System.Web.Mail.SmtpMail.SmtpServer = smtp_str
@@ -346,22 +343,19 @@ Module Module1
             Exit Sub
         End Try
 
-        Dim objMSG As System.Web.Mail.MailMessage
-        objMSG = objMailMsg
-
         Try
 
-            objMSG.From = from_str
-            objMSG.To = to_str
-            objMSG.Cc = cc_str
-            objMSG.Bcc = bcc_str
-            objMSG.Subject = title_str
+            objMailMsg.From = from_str
+            objMailMsg.To = to_str
+            objMailMsg.Cc = cc_str
+            objMailMsg.Bcc = bcc_str
+            objMailMsg.Subject = title_str
             ' The body is encoded as ISO-2022-JP.
-            objMSG.BodyEncoding = System.Text.Encoding.GetEncoding("iso-2022-jp")
-            objMSG.Body = body_str
+            objMailMsg.BodyEncoding = System.Text.Encoding.GetEncoding("iso-2022-jp")
+            objMailMsg.Body = body_str
 
             If is_page_html = True Then
-                objMSG.BodyFormat = System.Web.Mail.MailFormat.Html
+                objMailMsg.BodyFormat = System.Web.Mail.MailFormat.Html
             End If
 
             If objNVC.Count > 0 Then
@@ -376,9 +370,9 @@ Module Module1
                     ' A malformed head line leaves an empty key, and empty keys go to Remove
                     ' instead of Add.
                     If Len(key) > 0 Then
-                        objMSG.Headers.Add(key, val)
+                        objMailMsg.Headers.Add(key, val)
                     Else
-                        objMSG.Headers.Remove(key)
+                        objMailMsg.Headers.Remove(key)
                     End If
                 Next
             End If
@@ -400,7 +394,7 @@ Module Module1
                 For j = 1 To max_i
                     Try
                         '2015.11.01
-                        objMSG.Attachments.Add(New MailAttachment(attach_array(j - 1)))
+                        objMailMsg.Attachments.Add(New MailAttachment(attach_array(j - 1)))
 
                     Catch de12 As Exception
                         Dim err_str As String
@@ -437,7 +431,7 @@ Module Module1
         '2015.10.22
         Try
             ' Status 0 is written only after Send returns.
-            System.Web.Mail.SmtpMail.Send(objMSG)
+            System.Web.Mail.SmtpMail.Send(objMailMsg)
 
             'レジストリ書き込み:送信成功
             rw_string = "0"
@@ -464,7 +458,7 @@ Module Module1
             Exit Sub
         End Try
 
-        objMSG = Nothing
+        objMailMsg = Nothing
 
     End Sub
 
