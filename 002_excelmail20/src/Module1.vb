@@ -81,7 +81,7 @@ Module Module1
         End If
 
 
-        Dim libr As New System.IO.StreamReader(mail_folder & "\" & mail_file, m_strcd)
+        Dim file_reader As New System.IO.StreamReader(mail_folder & "\" & mail_file, m_strcd)
 
         Dim attach_array(1000) As String
         Dim j As Integer
@@ -94,7 +94,7 @@ Module Module1
         ' "from:".
         For j = 1 To row_max
 
-            row_line = libr.ReadLine()
+            row_line = file_reader.ReadLine()
             ' Len of Nothing is 0, so lines past end of file are skipped.
             If Len(row_line) > 0 Then
 
@@ -192,7 +192,7 @@ Module Module1
         k = 0
 
         For i = 1 To 100
-            row_line = libr.ReadLine()
+            row_line = file_reader.ReadLine()
             ' Only the first four characters are compared, so "head" lines are collected and the
             ' first line of any other kind ends the loop; it must then be the title line.
             wk_head = Mid(row_line, 1, 4)
@@ -219,7 +219,7 @@ Module Module1
             Call err_set("タイトル 指定エラー", row_line)
             Exit Sub
         End If
-        row_line = libr.ReadLine()
+        row_line = file_reader.ReadLine()
         ' The line right after the title must start with "body:", and its own text is not part of
         ' the body.
         If row_line IsNot Nothing AndAlso row_line.StartsWith("body:") = True Then
@@ -231,13 +231,13 @@ Module Module1
         ' Every remaining line up to end of file is body, including empty lines, and each gets
         ' CRLF appended, so a non-empty body always ends with CRLF.
         While True
-            row_line = libr.ReadLine()
+            row_line = file_reader.ReadLine()
             If row_line Is Nothing Then
                 Exit While
             End If
             body_str = body_str & row_line & vbCrLf
         End While
-        libr.Close()
+        file_reader.Close()
 
         ' This callback is process-wide and must be set before Send, so with SSL only certificates
         ' without policy errors are accepted.
@@ -250,7 +250,7 @@ Module Module1
 
             Try
                 smtp_sosin.EnableSsl = False
-                Dim smtp_sosin_hello As String
+                Dim smtp_kubiri_str As String
                 Dim smtp_sosin_port As String = ""
                 Dim smtp_sosin_uid As String = ""
                 Dim smtp_sosin_pass As String = ""
@@ -262,15 +262,15 @@ Module Module1
                 ' after its colon.
                 If smtp_str.Split(" "c).Length > 1 Then
                     For smtp_i = 1 To smtp_str.Split(" "c).Length - 1
-                        smtp_sosin_hello = smtp_str.Split(" "c).GetValue(smtp_i)
-                        If smtp_sosin_hello.Split(":"c).Length = 2 Then
-                            Select Case smtp_sosin_hello.ToUpper.Split(":"c).GetValue(0)
+                        smtp_kubiri_str = smtp_str.Split(" "c).GetValue(smtp_i)
+                        If smtp_kubiri_str.Split(":"c).Length = 2 Then
+                            Select Case smtp_kubiri_str.ToUpper.Split(":"c).GetValue(0)
                                 Case "PORT"
-                                    smtp_sosin_port = smtp_sosin_hello.Split(":"c).GetValue(1)
+                                    smtp_sosin_port = smtp_kubiri_str.Split(":"c).GetValue(1)
                                 Case "USER"
-                                    smtp_sosin_uid = smtp_sosin_hello.Split(":"c).GetValue(1)
+                                    smtp_sosin_uid = smtp_kubiri_str.Split(":"c).GetValue(1)
                                 Case "PASS"
-                                    smtp_sosin_pass = smtp_sosin_hello.Split(":"c).GetValue(1)
+                                    smtp_sosin_pass = smtp_kubiri_str.Split(":"c).GetValue(1)
                                 Case "SSL"
                                     smtp_sosin_ssl = "SSL"
                             End Select
