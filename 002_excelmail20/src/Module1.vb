@@ -59,7 +59,6 @@ Module Module1
         Dim title_str As String = ""
         Dim body_str As String = ""
         Dim attach_str As String = ""
-        Dim dat_title_str As String = ""
         Dim htm_bool As Boolean = False
         Dim stc_str As String = ""
         Dim stc_str_wk As String
@@ -166,7 +165,6 @@ Module Module1
                     ' An unknown code page throws here, which is reported as an error instead of
                     ' sending with a wrong encoding.
                     character_code = System.Text.Encoding.GetEncoding(stc_str_int)
-                    Dim e_name As String = System.Text.Encoding.GetEncoding(stc_str_int).WebName
                     kb_com_flg = False
                 Catch ex As System.Exception
                     Call err_set("文字コード指定エラー", "文字コード該当なしエラー" & stc_str)
@@ -184,12 +182,8 @@ Module Module1
         i = 1
         Dim smtp_i As Long
         Dim wk_head As String = ""
-        Dim myKey As String = ""
-        Dim myValue As String = ""
         Dim nv As System.Collections.Specialized.NameValueCollection = _
             New System.Collections.Specialized.NameValueCollection
-        Dim k As Integer
-        k = 0
 
         For i = 1 To 100
             row_line = file_reader.ReadLine()
@@ -632,7 +626,7 @@ Module Module1
 
         For i As Integer = 1 To csv_1_line.Length
             x = csv_1_line.Substring(i - 1, 1)
-            Select Case CStr(x)
+            Select Case x
                 Case ","
                     out_array_1_line(ii) = temp_str
                     ii = ii + 1
