@@ -79,7 +79,7 @@ Module Module1
         Dim MAIL_str As String = ""
         Dim add_str As String = ""
 
-        Dim html_sies_flg As Boolean = False
+        Dim html_flg As Boolean = False
         Dim now_head As String = ""
 
         Dim body_CODE_str As String = ""
@@ -87,7 +87,7 @@ Module Module1
 
         Dim body_ENCODE As System.Text.Encoding = System.Text.Encoding.GetEncoding(932)       'shift-jis
 
-        Dim flg_mdn_crtl As Boolean = False
+        Dim flg_sign As Boolean = False
 
         Dim in_CODE As System.Text.Encoding
 
@@ -136,13 +136,13 @@ Module Module1
                         attach_str = one_line_str.Substring(7)
                     Case "htm"     'html形式送信かのフラグが
                         If one_line_str.Substring(9).ToUpper() = "TRUE" Then
-                            html_sies_flg = True
+                            html_flg = True
                         End If
                     Case "stc"   '文字コード
                         body_CODE_str = one_line_str.Substring(5)
                     Case "sig"   '電子署名
                         If one_line_str.Substring(4).ToUpper() = "TRUE" Then
-                            flg_mdn_crtl = True
+                            flg_sign = True
                         End If
                     Case "dat"
                         ' The line starting with "dat" ends the settings part. The next lines read
@@ -200,10 +200,10 @@ Module Module1
         all_line_str = ""
         now_list_num = 1
 
-        Dim part_h As String = ""
-        Dim part_k As String = ""
+        Dim str_head_key As String = ""
+        Dim str_head_value As String = ""
 
-        Dim ZF_header As New System.Collections.Specialized.NameValueCollection
+        Dim header_list As New System.Collections.Specialized.NameValueCollection
 
         now_list_num = 1
         Do
@@ -212,12 +212,12 @@ Module Module1
             ' a head: line ends the loop, and the title check below decides whether it was valid.
             Select Case Mid(all_line_str, 1, 4)
                 Case "head:".Substring(0, 4)
-                    part_h = ""
-                    part_k = ""
-                    str_head_bunkatsu(all_line_str, part_h, part_k)
+                    str_head_key = ""
+                    str_head_value = ""
+                    str_head_bunkatsu(all_line_str, str_head_key, str_head_value)
                     ' Repeated header names are grouped under one key in the collection. Only the
                     ' first value of each name is used later.
-                    ZF_header.Add(part_h, part_k)
+                    header_list.Add(str_head_key, str_head_value)
                 Case "title:".Substring(0, 4)
                     Exit Do
                 Case Else
@@ -274,18 +274,18 @@ Module Module1
         ' is ignored, so a bare "SSL" does not turn on encryption, and a password containing ":"
         ' is dropped.
         If smtp_str.Split(" "c).Length > 1 Then
-            Dim zo1 As Long = 0
-            Dim wo_2 As String = ""
-            For zo1 = 1 To smtp_str.Split(" "c).Length - 1
-                wo_2 = smtp_str.Split(" "c).GetValue(zo1)
-                If wo_2.Split(":"c).Length = 2 Then
-                    Select Case wo_2.ToUpper.Split(":"c).GetValue(0)
+            Dim smtp_i As Long = 0
+            Dim smtp_kubiri_str As String = ""
+            For smtp_i = 1 To smtp_str.Split(" "c).Length - 1
+                smtp_kubiri_str = smtp_str.Split(" "c).GetValue(smtp_i)
+                If smtp_kubiri_str.Split(":"c).Length = 2 Then
+                    Select Case smtp_kubiri_str.ToUpper.Split(":"c).GetValue(0)
                         Case "PORT"
-                            smtp_port = wo_2.Split(":"c).GetValue(1)
+                            smtp_port = smtp_kubiri_str.Split(":"c).GetValue(1)
                         Case "USER"
-                            smtp_user = wo_2.Split(":"c).GetValue(1)
+                            smtp_user = smtp_kubiri_str.Split(":"c).GetValue(1)
                         Case "PASS"
-                            smtp_pass = wo_2.Split(":"c).GetValue(1)
+                            smtp_pass = smtp_kubiri_str.Split(":"c).GetValue(1)
                         Case "SSL"
                             smtp_ssl = "SSL"
                     End Select
@@ -339,7 +339,7 @@ Module Module1
             Dim ee1_sub_exception As New System.Exception
             ee1_sub_exception = ex.InnerException
             Dim ee2_message As String = ""
-            Dim ee2_sub_exception_0 As String = ""
+            Dim ee3_message As String = ""
 
             If Not ee1_sub_exception Is Nothing Then
                 ee2_message = ee1_sub_exception.Message
@@ -347,12 +347,12 @@ Module Module1
                 Dim ee2_sub_exception As New System.Exception
                 ee2_sub_exception = ee1_sub_exception.InnerException
                 If Not ee2_sub_exception Is Nothing Then
-                    ee2_sub_exception_0 = ee2_sub_exception.Message
+                    ee3_message = ee2_sub_exception.Message
                 End If
 
             End If
 
-            Dim wk_err_content As String = "err:" & ee1_message & " : " & ex.ToString & vbCrLf & "*:" & ee2_message & vbCrLf & "*:" & ee2_sub_exception_0 & "*:" & mask_smtp_pass(smtp_str)
+            Dim wk_err_content As String = "err:" & ee1_message & " : " & ex.ToString & vbCrLf & "*:" & ee2_message & vbCrLf & "*:" & ee3_message & "*:" & mask_smtp_pass(smtp_str)
             err_set("smtpセットエラー", wk_err_content)
             Exit Sub
         End Try
@@ -361,7 +361,7 @@ Module Module1
         Dim sm1_fromaddress As String = ""
 
         Try
-            If html_sies_flg = False Then
+            If html_flg = False Then
                 sm1_MailMessage.Text = MAIL_str
             Else
                 ' HTML mode replaces the message built above, passing the body as the second
@@ -382,13 +382,13 @@ Module Module1
                 Exit Sub
             End If
 
-            If ZF_header.Count > 0 Then
+            If header_list.Count > 0 Then
                 Dim i_h As Integer
                 Dim i_k As String
                 Dim i_v As String
-                For i_h = 1 To ZF_header.Count
-                    i_k = ZF_header.Keys(i_h - 1)
-                    i_v = ZF_header.GetValues(i_h - 1)(0)
+                For i_h = 1 To header_list.Count
+                    i_k = header_list.Keys(i_h - 1)
+                    i_v = header_list.GetValues(i_h - 1)(0)
                     ' A header given with an empty value removes any header of that name from the
                     ' message instead of adding one.
                     If Len(i_v) > 0 Then
@@ -406,7 +406,7 @@ Module Module1
             Dim ee1_sub_exception As New System.Exception
             ee1_sub_exception = ex.InnerException
             Dim ee2_message As String = ""
-            Dim ee2_sub_exception_0 As String = ""
+            Dim ee3_message As String = ""
 
             If Not ee1_sub_exception Is Nothing Then
                 ee2_message = ee1_sub_exception.Message
@@ -414,12 +414,12 @@ Module Module1
                 Dim ee2_sub_exception As New System.Exception
                 ee2_sub_exception = ee1_sub_exception.InnerException
                 If Not ee2_sub_exception Is Nothing Then
-                    ee2_sub_exception_0 = ee2_sub_exception.Message
+                    ee3_message = ee2_sub_exception.Message
                 End If
 
             End If
 
-            Dim wk_err_content As String = "err:" & ee1_message & " : " & ex.ToString & vbCrLf & "*:" & ee2_message & vbCrLf & "*:" & ee2_sub_exception_0
+            Dim wk_err_content As String = "err:" & ee1_message & " : " & ex.ToString & vbCrLf & "*:" & ee2_message & vbCrLf & "*:" & ee3_message
             err_set("メール項目セットエラー", wk_err_content)
             Exit Sub
         End Try
@@ -432,15 +432,15 @@ Module Module1
                 ' str_list has 1001 slots (0 to 1000). The first attachment that cannot be added
                 ' aborts the whole send.
                 Call s99_1_line_change_csv_to_out_array(attach_str, str_list, now_list_num)
-                Dim i_str As Integer
-                Dim one_c1 As String
-                For i_str = 1 To now_list_num
-                    one_c1 = ""
-                    one_c1 = str_list(i_str - 1)
+                Dim i_att As Integer
+                Dim attach_str_kobetu As String
+                For i_att = 1 To now_list_num
+                    attach_str_kobetu = ""
+                    attach_str_kobetu = str_list(i_att - 1)
                     Try
-                        sm1_MailMessage.Attachments.Add(New Attachment(one_c1))
+                        sm1_MailMessage.Attachments.Add(New Attachment(attach_str_kobetu))
                     Catch ex As Exception
-                        Dim wk_err_content As String = "err:" & one_c1 & vbCrLf & ex.ToString
+                        Dim wk_err_content As String = "err:" & attach_str_kobetu & vbCrLf & ex.ToString
                         err_set("添付ファイルセットエラー", wk_err_content)
                         Exit Sub
                     End Try
@@ -451,7 +451,7 @@ Module Module1
             Dim ee1_sub_exception As New System.Exception
             ee1_sub_exception = ex.InnerException
             Dim ee2_message As String = ""
-            Dim ee2_sub_exception_0 As String = ""
+            Dim ee3_message As String = ""
 
             If Not ee1_sub_exception Is Nothing Then
                 ee2_message = ee1_sub_exception.Message
@@ -459,18 +459,18 @@ Module Module1
                 Dim ee2_sub_exception As New System.Exception
                 ee2_sub_exception = ee1_sub_exception.InnerException
                 If Not ee2_sub_exception Is Nothing Then
-                    ee2_sub_exception_0 = ee2_sub_exception.Message
+                    ee3_message = ee2_sub_exception.Message
                 End If
 
             End If
 
-            Dim wk_err_content As String = "err:" & ee1_message & " : " & ex.ToString & vbCrLf & "*:" & ee2_message & vbCrLf & "*:" & ee2_sub_exception_0
+            Dim wk_err_content As String = "err:" & ee1_message & " : " & ex.ToString & vbCrLf & "*:" & ee2_message & vbCrLf & "*:" & ee3_message
             err_set("添付セットエラー", wk_err_content)
             Exit Sub
         End Try
 
         Try
-            If flg_mdn_crtl = True Then
+            If flg_sign = True Then
                 ' Signing comes after every body, header and attachment change, so the signature
                 ' covers the finished message. Nothing is changed between here and Send.
                 sm1_MailMessage = getSignedMessage(sm1_MailMessage, sm1_fromaddress)
@@ -486,7 +486,7 @@ Module Module1
             Dim ee1_sub_exception As New System.Exception
             ee1_sub_exception = ex.InnerException
             Dim ee2_message As String = ""
-            Dim ee2_sub_exception_0 As String = ""
+            Dim ee3_message As String = ""
 
             If Not ee1_sub_exception Is Nothing Then
                 ee2_message = ee1_sub_exception.Message
@@ -494,12 +494,12 @@ Module Module1
                 Dim ee2_sub_exception As New System.Exception
                 ee2_sub_exception = ee1_sub_exception.InnerException
                 If Not ee2_sub_exception Is Nothing Then
-                    ee2_sub_exception_0 = ee2_sub_exception.Message
+                    ee3_message = ee2_sub_exception.Message
                 End If
 
             End If
 
-            Dim wk_err_content As String = "err:" & ex.ToString & vbCrLf & "*:" & ee1_message & vbCrLf & "*:" & ee2_message & vbCrLf & "*:" & ee2_sub_exception_0
+            Dim wk_err_content As String = "err:" & ex.ToString & vbCrLf & "*:" & ee1_message & vbCrLf & "*:" & ee2_message & vbCrLf & "*:" & ee3_message
             err_set("電子署名エラー", wk_err_content)
             '署名エラーで止まる
             Exit Sub
@@ -516,7 +516,7 @@ Module Module1
             Dim ee1_sub_exception As New System.Exception
             ee1_sub_exception = ex.InnerException
             Dim ee2_message As String = ""
-            Dim ee2_sub_exception_0 As String = ""
+            Dim ee3_message As String = ""
 
             If Not ee1_sub_exception Is Nothing Then
                 ee2_message = ee1_sub_exception.Message
@@ -524,12 +524,12 @@ Module Module1
                 Dim ee2_sub_exception As New System.Exception
                 ee2_sub_exception = ee1_sub_exception.InnerException
                 If Not ee2_sub_exception Is Nothing Then
-                    ee2_sub_exception_0 = ee2_sub_exception.Message
+                    ee3_message = ee2_sub_exception.Message
                 End If
 
             End If
 
-            Dim wk_err_content As String = "エラー内容　:　" & ee1_message & " : " & ee2_sub_exception_0 & vbCrLf & "*:" & ee2_message & vbCrLf & "*SMTP_str:" & mask_smtp_pass(smtp_str) & vbCrLf & "*:" & ex.ToString
+            Dim wk_err_content As String = "エラー内容　:　" & ee1_message & " : " & ee3_message & vbCrLf & "*:" & ee2_message & vbCrLf & "*SMTP_str:" & mask_smtp_pass(smtp_str) & vbCrLf & "*:" & ex.ToString
             err_set("SMTP接続・認証エラー", wk_err_content)
 
             Exit Sub
@@ -550,7 +550,7 @@ Module Module1
             Dim ee1_sub_exception As New System.Exception
             ee1_sub_exception = ex.InnerException
             Dim ee2_message As String = ""
-            Dim ee2_sub_exception_0 As String = ""
+            Dim ee3_message As String = ""
 
             If Not ee1_sub_exception Is Nothing Then
                 ee2_message = ee1_sub_exception.Message
@@ -558,12 +558,12 @@ Module Module1
                 Dim ee2_sub_exception As New System.Exception
                 ee2_sub_exception = ee1_sub_exception.InnerException
                 If Not ee2_sub_exception Is Nothing Then
-                    ee2_sub_exception_0 = ee2_sub_exception.Message
+                    ee3_message = ee2_sub_exception.Message
                 End If
 
             End If
 
-            Dim wk_err_content As String = "エラー内容　:　" & ee1_message & " : " & ee2_sub_exception_0 & vbCrLf & "*:" & ee2_message & vbCrLf & "*SMTP_str:" & mask_smtp_pass(smtp_str) & vbCrLf & "*:" & ex.ToString
+            Dim wk_err_content As String = "エラー内容　:　" & ee1_message & " : " & ee3_message & vbCrLf & "*:" & ee2_message & vbCrLf & "*SMTP_str:" & mask_smtp_pass(smtp_str) & vbCrLf & "*:" & ex.ToString
             err_set("メイン送信エラー", wk_err_content)
             Exit Sub
         End Try
