@@ -70,7 +70,6 @@ Module Module1
         rw_string = "3"
         s99_registry_write(rw_string)
 
-        Dim in_file As String = ""
         Dim FRM_str As String = ""
         Dim TO_str As String = ""
         Dim CC_str As String = ""
@@ -187,7 +186,6 @@ Module Module1
                 If body_CODE <> 0 Then
                     Try
                         body_ENCODE = System.Text.Encoding.GetEncoding(body_CODE)
-                        Dim body_ENCODE_web As String = System.Text.Encoding.GetEncoding(body_CODE).WebName
                     Catch ex As Exception
                         err_set("文字コード指定エラー", "文字コード該当なしエラー" & body_CODE_str)
                         Exit Sub
@@ -651,7 +649,6 @@ Module Module1
                     Return message
                 End If
             End If
-            wk_str1 = v1_X509_cert.SerialNumber
         Next
 
         Return Nothing
