@@ -356,13 +356,12 @@ Module Module1
                 End If
                 If Len(title_str) > 0 Then
                     '件名を設定（ISO-2022-JPで利用できない外字→丸数字（1）など）
-                    Dim sText As String = title_str
 
                     ' In the default mode the subject is pre-encoded by hand as an RFC 2047 B-word
                     ' in iso-2022-jp, so SubjectEncoding is left unset.
                     If kb_com_flg = True Then
                         Dim encoding = System.Text.Encoding.GetEncoding("iso-2022-jp")
-                        Dim binary As Byte() = encoding.GetBytes(sText)
+                        Dim binary As Byte() = encoding.GetBytes(title_str)
 
                         Dim subject As String = "=?iso-2022-jp?B?" + Convert.ToBase64String(binary) + "?="
                         .Subject = subject

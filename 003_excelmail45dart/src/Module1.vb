@@ -76,10 +76,8 @@ Module Module1
         Dim BCC_str As String = ""
         Dim title_str As String = ""
         Dim MAIL_str As String = ""
-        Dim add_str As String = ""
 
         Dim html_flg As Boolean = False
-        Dim now_head As String = ""
 
         Dim body_CODE_str As String = ""
         Dim body_CODE As Integer = 0
